@@ -1,0 +1,108 @@
+Partial Public Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents DataGridView1 As System.Windows.Forms.DataGridView
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Private Sub Button10_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Errors are suppressed for the whole handler, so Err.Number below tells whether GetObject
+        ' found a running Excel; any later failure is skipped silently too.
+        On Error Resume Next
+        Dim xlApp = GetObject(, "Excel.Application")
+        If Err.Number = 0 Then
+            Dim currentrow = DataGridView1.CurrentRow.Index
+            Dim excel11 = GetObject(, "Excel.Application")
+            Dim excel12 = excel11
+            Dim excel13 = excel12
+            excel13.Visible = True
+            ' Column 0 of the current grid row must hold a workbook path; it opens read-only.
+            Dim excel1 = excel13.Workbooks.Open(DataGridView1.Item(0, currentrow).Value, [ReadOnly]:=True)
+            Dim excel As Object = excel1
+            ' Use the object.
+            Dim sheet = excel13.activesheet
+
+            excel13.appactivate.caption
+            excel13.showme
+        Else
+            ' Reached when no Excel instance is running, so a new one is created.
+            Dim currentrow2 = DataGridView1.CurrentRow.Index
+            Dim excel21 = CreateObject("Excel.Application")
+            Dim excel22 = excel21
+            Dim rmsWb20 = excel22
+            rmsWb20.Visible = True
+            Dim excel2 = rmsWb20.Workbooks.Open(DataGridView1.Item(0, currentrow2).Value, [ReadOnly]:=True)
+            Dim excel As Object = excel2
+            ' Use the object.
+            Dim sheet0 = rmsWb20.activesheet
+
+            rmsWb20.appactivate.caption
+            rmsWb20.showme
+        End If
+        ' Clears the error state left by a failed GetObject.
+        Err.Clear()
+        xlApp = Nothing
+    End Sub
+
+    Private Sub Button11_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim excel1 = CreateObject("Excel.Application")
+        With excel1
+            ' Excel stays hidden while cells are filled and is shown at the end.
+            .Visible = False
+            Dim excel2 = .Workbooks.Add
+            Dim sheet1 = excel1.activesheet
+
+            ' Headers come from only the first 15 grid columns, so the grid needs at least 15.
+            sheet1.Cells(1, 1).value = DataGridView1.Columns(0).HeaderText
+            sheet1.Cells(1, 2).value = DataGridView1.Columns(1).HeaderText
+            sheet1.Cells(1, 3).value = DataGridView1.Columns(2).HeaderText
+            sheet1.Cells(1, 4).value = DataGridView1.Columns(3).HeaderText
+            sheet1.Cells(1, 5).value = DataGridView1.Columns(4).HeaderText
+            sheet1.Cells(1, 6).value = DataGridView1.Columns(5).HeaderText
+            sheet1.Cells(1, 7).value = DataGridView1.Columns(6).HeaderText
+            sheet1.Cells(1, 8).value = DataGridView1.Columns(7).HeaderText
+            sheet1.Cells(1, 9).value = DataGridView1.Columns(8).HeaderText
+            sheet1.Cells(1, 10).value = DataGridView1.Columns(9).HeaderText
+            sheet1.Cells(1, 11).value = DataGridView1.Columns(10).HeaderText
+            sheet1.Cells(1, 12).value = DataGridView1.Columns(11).HeaderText
+            sheet1.Cells(1, 13).value = DataGridView1.Columns(12).HeaderText
+            sheet1.Cells(1, 14).value = DataGridView1.Columns(13).HeaderText
+            sheet1.Cells(1, 15).value = DataGridView1.Columns(14).HeaderText
+            For i = 0 To DataGridView1.Rows.Count - 1
+                For j = 0 To DataGridView1.Columns.Count - 1
+                    ' Row 1 holds headers and Excel is 1-based, so grid cell (0,0) lands in
+                    ' Cells(2,1).
+                    sheet1.Cells(i + 2, j + 1).value = DataGridView1.Item(j, i).Value
+                Next j
+            Next i
+            For i = 1 To 20
+                sheet1.columns(i).autofit()
+            Next i
+            ' Last data row: 10 grid rows fill sheet rows 2 to 11.
+            Dim numeros = DataGridView1.Rows.Count + 1
+            Dim invoicenumber2 As String
+            For i = 2 To numeros
+                invoicenumber2 = sheet1.cells(i, 1).value
+                ' Each column A value is both the link text and its address.
+                sheet1.Hyperlinks.Add(sheet1.cells(i, 1), invoicenumber2)
+            Next i
+            Dim thefolder = AppDomain.CurrentDomain.BaseDirectory
+            ' wm.jpg is expected in the application folder.
+            sheet1.SetBackgroundPicture(Filename:=thefolder & "\wm.jpg")
+            excel1.Visible = True
+        End With
+    End Sub
+
+    Private Sub Button12_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        Form2.ShowDialog()
+        ' Read after the dialog closes, so changes made in Form2 are shown.
+        If trialmode = False Then
+            Label2.Text = ""
+        Else
+            Label2.Text = "Trial Mode"
+        End If
+    End Sub
+End Class
