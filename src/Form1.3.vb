@@ -8,7 +8,7 @@ Partial Public Class Form1
         InitializeComponent()
     End Sub
 
-    Private Sub Button10_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Button10_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button10.Click
         ' Errors are suppressed for the whole handler, so Err.Number below tells whether GetObject
         ' found a running Excel; any later failure is skipped silently too.
         On Error Resume Next
@@ -47,7 +47,7 @@ Partial Public Class Form1
         xlApp = Nothing
     End Sub
 
-    Private Sub Button11_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Button11_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button11.Click
         Dim excel1 = CreateObject("Excel.Application")
         With excel1
             ' Excel stays hidden while cells are filled and is shown at the end.
@@ -96,7 +96,7 @@ Partial Public Class Form1
         End With
     End Sub
 
-    Private Sub Button12_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Button12_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button12.Click
         Form2.ShowDialog()
         ' Read after the dialog closes, so changes made in Form2 are shown.
         If trialmode = False Then

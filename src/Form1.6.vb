@@ -112,15 +112,15 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button14_Click(sender As Object, e As EventArgs)
+    Private Sub Button14_Click(sender As Object, e As EventArgs) Handles Button14.Click
         Form3.ShowDialog()
     End Sub
 
-    Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
         System.Diagnostics.Process.Start("http://www.selvavel.com.au")
     End Sub
 
-    Private Sub Button15_Click(sender As Object, e As EventArgs)
+    Private Sub Button15_Click(sender As Object, e As EventArgs) Handles Button15.Click
 
         Try
             Dim parameter As String
@@ -165,7 +165,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox1.CheckedChanged
         If CheckBox1.Checked = True Then
             Me.TextBox3.Enabled = True
             Me.CheckBox2.Checked = False
@@ -179,7 +179,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub CheckBox2_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub CheckBox2_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox2.CheckedChanged
         If CheckBox2.Checked = True Then
             Me.CheckBox1.Checked = False
             Me.TextBox3.Text = ""
@@ -187,11 +187,11 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub CheckBox2_MouseHover(sender As Object, e As EventArgs)
+    Private Sub CheckBox2_MouseHover(sender As Object, e As EventArgs) Handles CheckBox2.MouseHover
         ToolTip1.Show("Using this option will only attempt to open the spreadhseet,no detailed searching, good for fast searching of password workbooks", Me.CheckBox2)
     End Sub
 
-    Private Sub CheckBox2_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub CheckBox2_MouseLeave(sender As Object, e As EventArgs) Handles CheckBox2.MouseLeave
         ToolTip1.Hide(Me.CheckBox2)
     End Sub
 

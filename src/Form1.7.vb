@@ -10,7 +10,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Columns 0 to 15 are addressed directly, so the grid must have at least 16 columns.
     ''' </summary>
-    Private Sub Button16_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button16_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button16.Click
 
         Me.DataGridView1.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.None
         For i As Integer = 0 To 15
@@ -28,7 +28,7 @@ Partial Public Class Form1
         Me.Button8.Enabled = True
     End Sub
 
-    Private Sub CheckBox3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub CheckBox3_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox3.CheckedChanged
 
         ' Clearing the box also clears Label3, so no criterion text stays shown.
         If Me.CheckBox3.Checked = False Then
@@ -86,15 +86,15 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button17_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button17_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button17.Click
         Form7.ShowDialog()
     End Sub
 
-    Private Sub Label4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Label4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Label4.Click
 
     End Sub
 
-    Private Sub Button15_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button15_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button15.Click
         Dim startup_path As String
         Dim k As Integer
 
@@ -207,7 +207,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub Button18_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button18_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button18.Click
         Dim startup_path As String
 
         OpenFileDialog1.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
@@ -288,7 +288,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub Button19_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button19_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button19.Click
 
 
         Dim textit As String
@@ -343,7 +343,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button16_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub Button16_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Button16.MouseDown
         Form8.StartPosition = FormStartPosition.CenterScreen
         Form8.Show()
         Form8.Refresh()

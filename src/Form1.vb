@@ -10,7 +10,7 @@ Partial Public Class Form1
     ''' </summary>
     Friend WithEvents DataGridView2 As System.Windows.Forms.DataGridView
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Dim oExcel As Excel.Application
         Dim oBook As Excel.Workbook
         Dim oSheet As Excel.Worksheet
@@ -33,7 +33,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
         Dim oXLApp As Excel.Application
         Dim oWkBk As Excel.Workbook
         Dim oWkSht As Excel.Worksheet
@@ -74,7 +74,7 @@ Partial Public Class Form1
         oXLApp = Nothing
     End Sub
 
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
         Try
             ' Jet 4.0 with "Excel 8.0" reads only the older .xls format.
             Dim oConn As New OleDbConnection("provider=Microsoft.Jet.OLEDB.4.0; Data Source='c:\temp\xc\test3.xls'; " + _
@@ -95,7 +95,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         Try
             ' ACE 12.0 with "Excel 12.0" is needed for .xlsm/.xlsx. HDR=Yes treats row 1 as column
             ' names, not data.
@@ -113,7 +113,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
         Dim oExcel As Excel.Application
         Dim oBook As Excel.Workbook
         Dim oSheet As Excel.Worksheet
@@ -140,7 +140,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Plain Object variables make every Excel call late-bound and resolved only at run time.
     ''' </summary>
-    Private Sub Button7_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button7_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button7.Click
         Dim oRange As Object
         Dim oSheet As Object
         Dim oBook As Object

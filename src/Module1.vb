@@ -11,4 +11,13 @@ Module Module1
     ''' Set only from command-line arguments in Main. Otherwise Nothing.
     ''' </summary>
     Public auto_path, auto_criteria, auto_save As String
+
+    ''' <summary>
+    ''' Releases a COM object; anything else, Nothing included, is passed over without an error.
+    ''' </summary>
+    Public Sub ReleaseComObject(ByVal o As Object)
+        If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+        End If
+    End Sub
 End Module
