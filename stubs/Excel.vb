@@ -90,20 +90,23 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Dim package As New ExcelPackage()
             package.Workbook.Worksheets.Add("Sheet1")
             added += 1
-            Return Opened(New Workbook(app, package, "Book" & added))
+            Return Opened(New Workbook(app, package, "Book" & added, Nothing))
         End Function
 
         Public Function Open(Filename As String, Optional [ReadOnly] As Boolean = False, Optional Password As String = Nothing) As Workbook
             Dim file As New FileInfo(LocalPath(Filename))
             If Not file.Exists Then Throw New COMException("'" & Filename & "' could not be found.")
-            Dim package As ExcelPackage
+            Dim head(7) As Byte
+            Using stream = file.OpenRead()
+                stream.Read(head, 0, 8)
+            End Using
+            ' Only an encrypted workbook, an OLE compound file, uses the password.
+            If BitConverter.ToUInt64(head, 0) <> &HE11AB1A1E011CFD0UL Then Return Opened(New Workbook(app, New ExcelPackage(file), file.FullName, Nothing))
             Try
-                package = If(Password Is Nothing, New ExcelPackage(file), New ExcelPackage(file, Password))
-            Catch ex As Exception When Password Is Nothing OrElse TypeOf ex Is Security.SecurityException
-                ' Only an encrypted workbook asks for a password; Excel reports a wrong one this way.
+                Return Opened(New Workbook(app, New ExcelPackage(file, If(Password, "")), file.FullName, Password))
+            Catch ex As Security.SecurityException
                 Throw New COMException("The password you supplied is not correct. Verify that the CAPS LOCK key is off and be sure to use the correct capitalization.")
             End Try
-            Return Opened(New Workbook(app, package, file.FullName))
         End Function
 
         Private Function Opened(book As Workbook) As Workbook
@@ -118,11 +121,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Friend ReadOnly package As ExcelPackage
         Friend fullName As String
         Friend active As ExcelWorksheet
+        Private ReadOnly password As String
 
-        Friend Sub New(app As Application, package As ExcelPackage, fullName As String)
+        Friend Sub New(app As Application, package As ExcelPackage, fullName As String, password As String)
             Me.app = app
             Me.package = package
             Me.fullName = fullName
+            Me.password = password
             Dim sheets = package.Workbook.Worksheets
             active = sheets(Math.Min(package.Workbook.View.ActiveTab + 1, sheets.Count))
         End Sub
@@ -192,10 +197,17 @@ Namespace Global.Microsoft.Office.Interop.Excel
             app.Workbooks.books.Remove(Me)
         End Sub
 
-        ''' <summary>The parts of the workbook's file whose names start with prefix, as XML.</summary>
+        ''' <summary>The parts of the workbook's file as last saved whose names start with prefix, as XML.</summary>
         Private Iterator Function Parts(prefix As String) As IEnumerable(Of XDocument)
-            If package.Stream.Length = 0 Then Return
-            Using zip As New ZipArchive(New MemoryStream(DirectCast(package.Stream, MemoryStream).ToArray()))
+            If Not File.Exists(fullName) Then Return
+            Dim bytes = File.ReadAllBytes(fullName)
+            If password IsNot Nothing Then
+                Using copy As New ExcelPackage(New FileInfo(fullName), password)
+                    copy.Encryption.IsEncrypted = False
+                    bytes = copy.GetAsByteArray()
+                End Using
+            End If
+            Using zip As New ZipArchive(New MemoryStream(bytes))
                 For Each entry In zip.Entries.Where(Function(item) item.FullName.StartsWith(prefix))
                     Using reader = entry.Open()
                         Yield XDocument.Load(reader)
@@ -359,22 +371,22 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Private ReadOnly properties As New List(Of DocumentProperty)
 
         Friend Sub New(source As OfficeProperties)
-            Dim add = Sub(name As String, value As Object) properties.Add(New DocumentProperty(name, value))
-            add("Title", source.Title)
-            add("Subject", source.Subject)
-            add("Author", source.Author)
-            add("Keywords", source.Keywords)
-            add("Comments", source.Comments)
-            add("Last Author", source.LastModifiedBy)
-            add("Application Name", source.Application)
-            add("Last Print Date", source.LastPrinted)
-            add("Creation Date", If(source.Created = Date.MinValue, Nothing, CObj(source.Created.ToLocalTime())))
-            add("Last Save Time", If(source.Modified = Date.MinValue, Nothing, CObj(source.Modified.ToLocalTime())))
-            add("Category", source.Category)
-            add("Manager", source.Manager)
-            add("Company", source.Company)
-            add("Hyperlink Base", source.HyperlinkBase)
-            add("Content Status", source.Status)
+            Dim add = Sub(name As String, value As Func(Of Object)) properties.Add(New DocumentProperty(name, value))
+            add("Title", Function() source.Title)
+            add("Subject", Function() source.Subject)
+            add("Author", Function() source.Author)
+            add("Keywords", Function() source.Keywords)
+            add("Comments", Function() source.Comments)
+            add("Last Author", Function() source.LastModifiedBy)
+            add("Application Name", Function() source.Application)
+            add("Last Print Date", Function() source.LastPrinted)
+            add("Creation Date", Function() If(source.Created = Date.MinValue, Nothing, CObj(source.Created.ToLocalTime())))
+            add("Last Save Time", Function() If(source.Modified = Date.MinValue, Nothing, CObj(source.Modified.ToLocalTime())))
+            add("Category", Function() source.Category)
+            add("Manager", Function() source.Manager)
+            add("Company", Function() source.Company)
+            add("Hyperlink Base", Function() source.HyperlinkBase)
+            add("Content Status", Function() source.Status)
         End Sub
 
         Public ReadOnly Property Item(Index As String) As DocumentProperty
@@ -389,9 +401,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
     End Class
 
     Public Class DocumentProperty
-        Private ReadOnly stored As Object
+        Private ReadOnly stored As Func(Of Object)
 
-        Friend Sub New(name As String, value As Object)
+        Friend Sub New(name As String, value As Func(Of Object))
             Me.Name = name
             stored = value
         End Sub
@@ -401,8 +413,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
         ''' <summary>Fails for a property that is not set, as Excel's does.</summary>
         Public ReadOnly Property Value As Object
             Get
-                If stored Is Nothing OrElse stored.ToString() = "" Then Throw New COMException("Automation error")
-                Return stored
+                Dim current = stored()
+                If current Is Nothing OrElse current.ToString() = "" Then Throw New COMException("Automation error")
+                Return current
             End Get
         End Property
     End Class

@@ -1,0 +1,63 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs a test through the real Form1 as StartupModule shows it, on a thread of its own (so with its
+''' own default form instances), and answers the message boxes as a user would.
+''' </summary>
+Friend Module Ui
+    Friend ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ''' <summary>The texts of the message boxes that were answered, in order.</summary>
+    Friend Messages As New List(Of String)
+
+    ''' <summary>The button that answers a message box: "OK", "Yes" or "No".</summary>
+    Friend Answer As String = "OK"
+
+    ''' <summary>
+    ''' Runs body against a freshly loaded Form1 (last.list removed first unless keepLastList) and
+    ''' closes the form afterwards unless body did.
+    ''' </summary>
+    Friend Sub WithForm1(body As Action(Of Form1), Optional keepLastList As Boolean = False)
+        If Not keepLastList Then File.Delete(ProgramFolder & "last.list")
+        OnUiThread(Sub()
+                       Dim form = Global.xls42.My.MyProject.Forms.Form1
+                       form.Show()
+                       Application.DoEvents()
+                       body(form)
+                       If Not form.IsDisposed Then form.Close()
+                   End Sub)
+    End Sub
+
+    ''' <summary>Runs body on a new thread, answering every message box with Answer meanwhile.</summary>
+    Friend Sub OnUiThread(body As Action)
+        Messages.Clear()
+        Dim failure As Exception = Nothing
+        Dim thread As New Thread(Sub()
+                                     Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
+                                         AddHandler timer.Tick, AddressOf AnswerMessageBoxes
+                                         timer.Start()
+                                         Try
+                                             body()
+                                         Catch ex As Exception
+                                             failure = ex
+                                         End Try
+                                     End Using
+                                 End Sub)
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.Start()
+        thread.Join()
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+    End Sub
+
+    Private Sub AnswerMessageBoxes(sender As Object, e As EventArgs)
+        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToArray()
+            Dim text = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Messages.Add(CStr(text.GetValue(box)))
+            box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = Answer OrElse b.Text = "OK").PerformClick()
+        Next
+    End Sub
+End Module
