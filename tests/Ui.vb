@@ -35,6 +35,7 @@ Friend Module Ui
     ''' <summary>Runs body on a new thread, answering every message box with Answer meanwhile.</summary>
     Friend Sub OnUiThread(body As Action)
         Messages.Clear()
+        Answer = "OK"
         Dim failure As Exception = Nothing
         Dim thread As New Thread(Sub()
                                      Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
@@ -53,11 +54,27 @@ Friend Module Ui
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
+    ''' <summary>Called with each dialog (not a message box) before it is answered.</summary>
+    Friend OnDialog As Action(Of Form)
+
+    ''' <summary>Keeps the text of each modal dialog and presses its Answer, OK or Close button.</summary>
     Private Sub AnswerMessageBoxes(sender As Object, e As EventArgs)
-        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToArray()
-            Dim text = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Messages.Add(CStr(text.GetValue(box)))
-            box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = Answer OrElse b.Text = "OK").PerformClick()
+        For Each dialog In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToArray()
+            Dim text = dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            If text Is Nothing Then
+                Messages.Add(dialog.Text)
+                If OnDialog IsNot Nothing Then OnDialog(dialog)
+            Else
+                Messages.Add(CStr(text.GetValue(dialog)))
+            End If
+            Dim buttons = Descendants(dialog).OfType(Of Button)()
+            Dim press = buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = Answer)
+            If press Is Nothing Then press = buttons.FirstOrDefault(Function(b) b.Text = "OK" OrElse b.Text = "Close")
+            If press Is Nothing Then dialog.Close() Else press.PerformClick()
         Next
     End Sub
+
+    Friend Function Descendants(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Descendants(c)))
+    End Function
 End Module
