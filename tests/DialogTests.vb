@@ -11,14 +11,13 @@ Public Class DialogTests
     <Fact>
     Public Sub LicenceDialogShowsStateAndSerialAndKeepsTrialMode()
         Dim shown As String = Nothing
-        OnDialog = Sub(dialog) shown = Descendants(dialog).OfType(Of Label)().First().Text
         WithForm1(Sub(form)
+                      OnDialog = Sub(dialog) shown = Descendants(dialog).OfType(Of Label)().First().Text
                       form.Button12.PerformClick()
                       Assert.Contains("Trial Mode", shown)
                       Assert.Contains(form.TextBox2.Text, shown)
                       Assert.Equal("Trial Mode", form.Label2.Text)
                   End Sub)
-        OnDialog = Nothing
     End Sub
 
     <Fact>

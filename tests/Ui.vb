@@ -36,6 +36,7 @@ Friend Module Ui
     Friend Sub OnUiThread(body As Action)
         Messages.Clear()
         Answer = "OK"
+        OnDialog = Nothing
         Dim failure As Exception = Nothing
         Dim thread As New Thread(Sub()
                                      Using timer As New System.Windows.Forms.Timer With {.Interval = 50}

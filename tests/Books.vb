@@ -1,0 +1,29 @@
+Imports System.IO
+Imports OfficeOpenXml
+
+''' <summary>Makes the workbooks and folders that the tests scan.</summary>
+Friend Module Books
+    Friend Function NewFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "xls42-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ''' <summary>A workbook whose sheets Sheet1, Sheet2, ... hold the given rows (by default one cell, "x").</summary>
+    Friend Sub Make(file As String, Optional author As String = "Tester", Optional password As String = Nothing,
+                    Optional macros As Boolean = False, Optional formula As String = Nothing, Optional sheets As Object(,)() = Nothing)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using package As New ExcelPackage()
+            For Each rows In If(sheets, {New Object(,) {{"x"}}})
+                Dim sheet = package.Workbook.Worksheets.Add("Sheet" & (package.Workbook.Worksheets.Count + 1))
+                sheet.Cells(1, 1).LoadFromArrays(Enumerable.Range(0, rows.GetLength(0)).Select(
+                    Function(r) Enumerable.Range(0, rows.GetLength(1)).Select(Function(c) rows(r, c)).ToArray()))
+            Next
+            If formula IsNot Nothing Then package.Workbook.Worksheets(1).Cells("C1").Formula = formula
+            package.Workbook.Properties.LastModifiedBy = author
+            package.Workbook.Properties.Created = Date.Now.AddDays(-10).AddHours(-20)
+            If macros Then package.Workbook.CreateVBAProject()
+            package.SaveAs(New FileInfo(file), password)
+        End Using
+    End Sub
+End Module
