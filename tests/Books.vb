@@ -11,7 +11,7 @@ Friend Module Books
 
     ''' <summary>A workbook whose sheets Sheet1, Sheet2, ... hold the given rows (by default one cell, "x").</summary>
     Friend Sub Make(file As String, Optional author As String = "Tester", Optional password As String = Nothing,
-                    Optional macros As Boolean = False, Optional formula As String = Nothing, Optional sheets As Object(,)() = Nothing)
+                    Optional macros As Boolean = False, Optional formula As String = Nothing, Optional sheets As Object()(,) = Nothing)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
         Using package As New ExcelPackage()
             For Each rows In If(sheets, {New Object(,) {{"x"}}})

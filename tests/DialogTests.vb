@@ -11,8 +11,8 @@ Public Class DialogTests
     <Fact>
     Public Sub LicenceDialogShowsStateAndSerialAndKeepsTrialMode()
         Dim shown As String = Nothing
+        OnDialog = Sub(dialog) shown = Descendants(dialog).OfType(Of Label)().First().Text
         WithForm1(Sub(form)
-                      OnDialog = Sub(dialog) shown = Descendants(dialog).OfType(Of Label)().First().Text
                       form.Button12.PerformClick()
                       Assert.Contains("Trial Mode", shown)
                       Assert.Contains(form.TextBox2.Text, shown)

@@ -14,7 +14,7 @@ Friend Module Ui
     ''' <summary>The texts of the message boxes that were answered, in order.</summary>
     Friend Messages As New List(Of String)
 
-    ''' <summary>The button that answers a message box: "OK", "Yes" or "No".</summary>
+    ''' <summary>The button that answers the dialogs of the next run: "OK", "Yes", "Save" ...</summary>
     Friend Answer As String = "OK"
 
     ''' <summary>
@@ -35,8 +35,6 @@ Friend Module Ui
     ''' <summary>Runs body on a new thread, answering every message box with Answer meanwhile.</summary>
     Friend Sub OnUiThread(body As Action)
         Messages.Clear()
-        Answer = "OK"
-        OnDialog = Nothing
         Dim failure As Exception = Nothing
         Dim thread As New Thread(Sub()
                                      Using timer As New System.Windows.Forms.Timer With {.Interval = 50}
@@ -52,10 +50,12 @@ Friend Module Ui
         thread.SetApartmentState(ApartmentState.STA)
         thread.Start()
         thread.Join()
+        Answer = "OK"
+        OnDialog = Nothing
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
-    ''' <summary>Called with each dialog (not a message box) before it is answered.</summary>
+    ''' <summary>Called in the next run with each dialog (not a message box) before it is answered.</summary>
     Friend OnDialog As Action(Of Form)
 
     ''' <summary>Keeps the text of each modal dialog and presses its Answer, OK or Close button.</summary>
