@@ -138,9 +138,8 @@ Partial Public Class Form1
             Me.DataGridView2.DataSource = dat.Tables(0)
 
             Dim total As Integer = 0
-            ' The loop starts at 1, so the first data row under the header is never counted, and
-            ' it stops one row before Rows.Count.
-            For j As Integer = 1 To (Me.DataGridView2.Rows.Count - 1)
+            ' Every data row under the header is counted.
+            For j As Integer = 0 To (Me.DataGridView2.Rows.Count - 1)
                 For k As Integer = 0 To (Me.DataGridView2.Columns.Count - 1)
                     Try
                         parameter = Me.DataGridView2.Item(k, j).Value.ToString

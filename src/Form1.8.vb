@@ -141,6 +141,7 @@ Partial Public Class Form1
         '
         'DataGridView2 shows the query buttons' rows; DataGridView3 is a hidden work grid
         '
+        Me.DataGridView2.AllowUserToAddRows = False
         Me.DataGridView2.Location = New System.Drawing.Point(12, 600)
         Me.DataGridView2.Size = New System.Drawing.Size(895, 90)
         Me.DataGridView2.Anchor = System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left

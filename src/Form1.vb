@@ -29,7 +29,7 @@ Partial Public Class Form1
         ' Get a reference to cell A1
         oRange = CType(oSheet.Range("A1"), Excel.Range)
         ' Show the current value in the cell
-        MsgBox(oRange)
+        MsgBox(oRange.Value)
 
     End Sub
 
