@@ -208,7 +208,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 End Using
             End If
             Using zip As New ZipArchive(New MemoryStream(bytes))
-                For Each entry In zip.Entries.Where(Function(item) item.FullName.StartsWith(prefix))
+                For Each entry In zip.Entries.Where(Function(item) item.FullName.StartsWith(prefix) AndAlso item.Name <> "")
                     Using reader = entry.Open()
                         Yield XDocument.Load(reader)
                     End Using

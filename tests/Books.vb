@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.IO.Compression
 Imports OfficeOpenXml
 
 ''' <summary>Makes the workbooks and folders that the tests scan.</summary>
@@ -24,6 +25,23 @@ Friend Module Books
             package.Workbook.Properties.Created = Date.Now.AddDays(-10).AddHours(-20)
             If macros Then package.Workbook.CreateVBAProject()
             package.SaveAs(New FileInfo(file), password)
+        End Using
+    End Sub
+
+    ''' <summary>Writes the workbook's file again with these parts (name, XML, name, XML ...) added.</summary>
+    Friend Sub AddParts(file As String, ParamArray nameAndXml() As String)
+        Dim original = System.IO.File.ReadAllBytes(file)
+        Using source As New ZipArchive(New MemoryStream(original)), target As New ZipArchive(System.IO.File.Create(file), ZipArchiveMode.Create)
+            For Each entry In source.Entries
+                Using reader = entry.Open(), writer = target.CreateEntry(entry.FullName).Open()
+                    reader.CopyTo(writer)
+                End Using
+            Next
+            For i = 0 To nameAndXml.Length - 1 Step 2
+                Using writer As New StreamWriter(target.CreateEntry(nameAndXml(i)).Open())
+                    writer.Write(nameAndXml(i + 1))
+                End Using
+            Next
         End Using
     End Sub
 End Module

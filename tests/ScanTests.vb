@@ -11,6 +11,8 @@ Public Class ScanTests
     Public Sub ScanListsEachWorkbookInTheTreeWithItsDetails()
         Dim folder = NewFolder()
         Make(folder & "/a.xlsx", author:="Alice", formula:="1+1")
+        AddParts(folder & "/a.xlsx", "xl/connections.xml", "<connections><connection name=""Query""/></connections>",
+                 "xl/externalLinks/_rels/externalLink1.xml.rels", "<Relationships><Relationship Target=""other.xlsx""/></Relationships>")
         Make(folder & "/sub/b.xlsm", macros:=True)
         File.Delete(ProgramFolder & "msg.log")
         WithForm1(Sub(form)
@@ -24,6 +26,8 @@ Public Class ScanTests
                       Assert.Equal(10, Cell(form, "a.xlsx", "column11"))
                       Assert.Equal(1, Cell(form, "a.xlsx", "column4"))
                       Assert.Equal("1", Cell(form, "a.xlsx", "column9"))
+                      Assert.Equal("1", Cell(form, "a.xlsx", "column10"))
+                      Assert.Equal("1", Cell(form, "a.xlsx", "column15"))
                       Assert.Equal(False, Cell(form, "a.xlsx", "column3"))
                       Assert.Equal(True, Cell(form, "b.xlsm", "column3"))
                       Assert.Equal(False, Cell(form, "b.xlsm", "column5"))
