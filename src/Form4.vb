@@ -1,12 +1,10 @@
 ''' <summary>
-''' Wait window: Saving the list, please wait...
+''' Wait window while the list is saved.
 ''' </summary>
 Public Class Form4
-    Inherits System.Windows.Forms.Form
+    Inherits WaitForm
 
     Public Sub New()
-        Me.Text = "xls42"
-        Me.ClientSize = New System.Drawing.Size(320, 60)
-        Me.Controls.Add(New Label With {.Text = "Saving the list, please wait...", .AutoSize = True, .Location = New Point(20, 22)})
+        MyBase.New("Saving the list, please wait...")
     End Sub
 End Class

@@ -1,12 +1,10 @@
 ''' <summary>
-''' Wait window: Finding files, please wait...
+''' Wait window while the files are listed.
 ''' </summary>
 Public Class Form5
-    Inherits System.Windows.Forms.Form
+    Inherits WaitForm
 
     Public Sub New()
-        Me.Text = "xls42"
-        Me.ClientSize = New System.Drawing.Size(320, 60)
-        Me.Controls.Add(New Label With {.Text = "Finding files, please wait...", .AutoSize = True, .Location = New Point(20, 22)})
+        MyBase.New("Finding files, please wait...")
     End Sub
 End Class

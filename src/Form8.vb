@@ -1,12 +1,10 @@
 ''' <summary>
-''' Wait window: Stopping the search...
+''' Wait window when the search is stopped.
 ''' </summary>
 Public Class Form8
-    Inherits System.Windows.Forms.Form
+    Inherits WaitForm
 
     Public Sub New()
-        Me.Text = "xls42"
-        Me.ClientSize = New System.Drawing.Size(320, 60)
-        Me.Controls.Add(New Label With {.Text = "Stopping the search...", .AutoSize = True, .Location = New Point(20, 22)})
+        MyBase.New("Stopping the search...")
     End Sub
 End Class

@@ -1,12 +1,10 @@
 ''' <summary>
-''' Wait window: Loading the last results, please wait...
+''' Wait window while the last results are loaded.
 ''' </summary>
 Public Class Form9
-    Inherits System.Windows.Forms.Form
+    Inherits WaitForm
 
     Public Sub New()
-        Me.Text = "xls42"
-        Me.ClientSize = New System.Drawing.Size(320, 60)
-        Me.Controls.Add(New Label With {.Text = "Loading the last results, please wait...", .AutoSize = True, .Location = New Point(20, 22)})
+        MyBase.New("Loading the last results, please wait...")
     End Sub
 End Class
