@@ -52,12 +52,19 @@ Public Class SheetTests
                       Assert.Equal({"Y", "N", "Y", "N"}, Column12(form))
                       Assert.Equal("Advanced Criteria", form.DataGridView1.Columns(11).HeaderText)
                   End Sub)
+        Dim chosen As String = Nothing
+        OnDialog = Sub(dialog)
+                       Dim criteria = DirectCast(dialog, Form6)
+                       criteria.ComboBox1.SelectedItem = "tests-set"
+                       chosen = String.Join("|", From field In criteria.Fields Select field.Text)
+                   End Sub
         Answer = "Cancel"
         WithForm1(Sub(form)
                       form.CheckBox3.Checked = True
                       Assert.Equal("", crisel)
                       Assert.False(form.CheckBox3.Checked)
                   End Sub)
+        Assert.Equal("ALPHA||||100|beta||||", chosen)
         Try
             auto_path = folder
             auto_criteria = "tests-set"

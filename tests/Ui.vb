@@ -9,7 +9,17 @@ Imports System.Threading
 ''' own default form instances), and answers the message boxes as a user would.
 ''' </summary>
 Friend Module Ui
-    Friend ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    ''' <summary>
+    ''' The program folder, ending with a separator as it does when the program runs: the test runner's
+    ''' application domain leaves it off, and the program appends its file names to it.
+    ''' </summary>
+    Friend ReadOnly ProgramFolder As String = ProgramBase()
+
+    Private Function ProgramBase() As String
+        Dim setup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
+        CType(setup, AppDomainSetup).ApplicationBase = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/"
+        Return AppDomain.CurrentDomain.BaseDirectory
+    End Function
 
     ''' <summary>The texts of the message boxes that were answered, in order.</summary>
     Friend Messages As New List(Of String)
