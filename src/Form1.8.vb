@@ -74,9 +74,9 @@ Partial Public Class Form1
         '
         'Buttons, each at its place and with its caption
         '
-        Dim buttons = {Button13, Button8, Button16, Button10, Button20, Button19, Button11, Button15, Button18, Button12, Button14, Button17,
-                       Button2, Button3, Button4, Button5, Button6, Button7}
-        Dim captions = {"Browse...", "Search", "Stop", "Open in Excel", "Show in Excel", "Properties", "Export", "Save List", "Load List",
+        Dim buttons = {Button8, Button16, Button10, Button20, Button19, Button11, Button15, Button18, Button13,
+                       Button12, Button14, Button17, Button2, Button3, Button4, Button5, Button6, Button7}
+        Dim captions = {"Search", "Stop", "Open in Excel", "Show in Excel", "Properties", "Export", "Save List", "Load List", "Browse...",
                         "Licence", "About", "Command Line", "Test A1", "Test Open", "Query xls", "Query xlsm", "Test xlsx", "Test A1 Late"}
         For i = 0 To buttons.Length - 1
             buttons(i).Text = captions(i)
