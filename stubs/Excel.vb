@@ -90,7 +90,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Dim package As New ExcelPackage()
             package.Workbook.Worksheets.Add("Sheet1")
             added += 1
-            Return Opened(New Workbook(app, package, "Book" & added, Nothing))
+            Return Opened(New Workbook(app, package, "Book" & added))
         End Function
 
         Public Function Open(Filename As String, Optional [ReadOnly] As Boolean = False, Optional Password As String = Nothing) As Workbook
@@ -101,9 +101,9 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 stream.Read(head, 0, 8)
             End Using
             ' Only an encrypted workbook, an OLE compound file, uses the password.
-            If BitConverter.ToUInt64(head, 0) <> &HE11AB1A1E011CFD0UL Then Return Opened(New Workbook(app, New ExcelPackage(file), file.FullName, Nothing))
+            If BitConverter.ToUInt64(head, 0) <> &HE11AB1A1E011CFD0UL Then Return Opened(New Workbook(app, New ExcelPackage(file), file.FullName))
             Try
-                Return Opened(New Workbook(app, New ExcelPackage(file, If(Password, "")), file.FullName, Password))
+                Return Opened(New Workbook(app, New ExcelPackage(file, If(Password, "")), file.FullName))
             Catch ex As Security.SecurityException
                 Throw New COMException("The password you supplied is not correct. Verify that the CAPS LOCK key is off and be sure to use the correct capitalization.")
             End Try
@@ -121,13 +121,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
         Friend ReadOnly package As ExcelPackage
         Friend fullName As String
         Friend active As ExcelWorksheet
-        Private ReadOnly password As String
 
-        Friend Sub New(app As Application, package As ExcelPackage, fullName As String, password As String)
+        Friend Sub New(app As Application, package As ExcelPackage, fullName As String)
             Me.app = app
             Me.package = package
             Me.fullName = fullName
-            Me.password = password
             Dim sheets = package.Workbook.Worksheets
             active = sheets(Math.Min(package.Workbook.View.ActiveTab + 1, sheets.Count))
         End Sub
@@ -200,14 +198,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         ''' <summary>The parts of the workbook's file as last saved whose names start with prefix, as XML.</summary>
         Private Iterator Function Parts(prefix As String) As IEnumerable(Of XDocument)
             If Not File.Exists(fullName) Then Return
-            Dim bytes = File.ReadAllBytes(fullName)
-            If password IsNot Nothing Then
-                Using copy As New ExcelPackage(New FileInfo(fullName), password)
-                    copy.Encryption.IsEncrypted = False
-                    bytes = copy.GetAsByteArray()
-                End Using
-            End If
-            Using zip As New ZipArchive(New MemoryStream(bytes))
+            Using zip As New ZipArchive(New MemoryStream(File.ReadAllBytes(fullName)))
                 For Each entry In zip.Entries.Where(Function(item) item.FullName.StartsWith(prefix) AndAlso item.Name <> "")
                     Using reader = entry.Open()
                         Yield XDocument.Load(reader)
