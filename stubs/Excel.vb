@@ -333,7 +333,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Count As Integer
             Get
-                Return address.Split(","c).Sum(Function(part) New ExcelAddressBase(part).Rows * New ExcelAddressBase(part).Columns)
+                Return address.Split(","c).Select(Function(part) New ExcelAddressBase(part)).Sum(Function(part) part.Rows * part.Columns)
             End Get
         End Property
 
