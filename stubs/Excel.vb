@@ -370,7 +370,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
             add("Comments", Function() source.Comments)
             add("Last Author", Function() source.LastModifiedBy)
             add("Application Name", Function() source.Application)
-            add("Last Print Date", Function() source.LastPrinted)
+            add("Last Print Date", Function() If(source.LastPrinted = "", Nothing, source.LastPrinted))
             add("Creation Date", Function() If(source.Created = Date.MinValue, Nothing, CObj(source.Created.ToLocalTime())))
             add("Last Save Time", Function() If(source.Modified = Date.MinValue, Nothing, CObj(source.Modified.ToLocalTime())))
             add("Category", Function() source.Category)
@@ -401,11 +401,11 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Name As String
 
-        ''' <summary>Fails for a property that is not set, as Excel's does.</summary>
+        ''' <summary>Fails for a property that has no value (an unset date), as Excel's does; unset text reads as "".</summary>
         Public ReadOnly Property Value As Object
             Get
                 Dim current = stored()
-                If current Is Nothing OrElse current.ToString() = "" Then Throw New COMException("Automation error")
+                If current Is Nothing Then Throw New COMException("Automation error")
                 Return current
             End Get
         End Property

@@ -10,7 +10,7 @@ Friend Module Books
         Return folder
     End Function
 
-    ''' <summary>A workbook whose sheets Sheet1, Sheet2, ... hold the given rows (by default one cell, "x").</summary>
+    ''' <summary>A workbook whose sheets Sheet1, Sheet2, ... hold the given rows (by default one cell, "x"); with no author it has no Last Author.</summary>
     Friend Sub Make(file As String, Optional author As String = "Tester", Optional password As String = Nothing,
                     Optional macros As Boolean = False, Optional formula As String = Nothing, Optional sheets As Object()(,) = Nothing)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -21,7 +21,7 @@ Friend Module Books
                     Function(r) Enumerable.Range(0, rows.GetLength(1)).Select(Function(c) rows(r, c)).ToArray()))
             Next
             If formula IsNot Nothing Then package.Workbook.Worksheets(1).Cells("C1").Formula = formula
-            package.Workbook.Properties.LastModifiedBy = author
+            If author IsNot Nothing Then package.Workbook.Properties.LastModifiedBy = author
             package.Workbook.Properties.Created = Date.Now.AddDays(-10).AddHours(-20)
             If macros Then package.Workbook.CreateVBAProject()
             package.SaveAs(New FileInfo(file), password)

@@ -13,7 +13,7 @@ Public Class ScanTests
         Make(folder & "/a.xlsx", author:="Alice", formula:="1+1")
         AddParts(folder & "/a.xlsx", "xl/connections.xml", "<connections><connection name=""Query""/></connections>",
                  "xl/externalLinks/_rels/externalLink1.xml.rels", "<Relationships><Relationship Target=""other.xlsx""/></Relationships>")
-        Make(folder & "/sub/b.xlsm", macros:=True)
+        Make(folder & "/sub/b.xlsm", author:=Nothing, macros:=True, formula:="2*2", sheets:={New Object(,) {{"x"}}, New Object(,) {{"y"}}})
         File.Delete(ProgramFolder & "msg.log")
         WithForm1(Sub(form)
                       form.TextBox1.Text = folder
@@ -31,8 +31,11 @@ Public Class ScanTests
                       Assert.Equal(False, Cell(form, "a.xlsx", "column3"))
                       Assert.Equal(True, Cell(form, "b.xlsm", "column3"))
                       Assert.Equal(False, Cell(form, "b.xlsm", "column5"))
+                      ' A workbook with no Last Author still gets its details.
+                      Assert.Equal("", Cell(form, "b.xlsm", "column7"))
+                      Assert.Equal(2, Cell(form, "b.xlsm", "column4"))
+                      Assert.Equal("1", Cell(form, "b.xlsm", "column9"))
                       ' Zero counts are blanked.
-                      Assert.Equal("", Cell(form, "b.xlsm", "column9"))
                       Assert.Equal(" ", Cell(form, "b.xlsm", "column10"))
                       Assert.Equal("", Cell(form, "b.xlsm", "column15"))
                   End Sub)
@@ -63,6 +66,7 @@ Public Class ScanTests
                       Assert.Null(Cell(form, "locked.xlsx", "column14"))
                       Assert.Equal(False, Cell(form, "bad.xlsx", "column5"))
                       Assert.Equal("Y", Cell(form, "bad.xlsx", "column14"))
+                      Assert.Equal("", Cell(form, "bad.xlsx", "column9"))
                   End Sub)
     End Sub
 
