@@ -66,6 +66,8 @@ Partial Public Class Form1
         Dim count_number3, count_number4 As Long
         Dim l4 As Double
         Dim col As String
+        ' The EXCEL processes already running are the user's own: the end of the scan leaves them.
+        Dim excelbefore As Integer() = Process.GetProcessesByName("EXCEL").Select(Function(p) p.Id).ToArray()
 
         ' Rows stay italic while a scan runs and are set back to regular at jump. The grid
         ' must have at least 16 columns for this loop.
@@ -116,6 +118,10 @@ Partial Public Class Form1
                 MsgBox("No Items found")
                 Button16.Enabled = False
                 Button8.Enabled = True
+                DataGridView1.Enabled = True
+                For i = 0 To 15
+                    DataGridView1.Columns.Item(i).DefaultCellStyle.Font = New Font(DefaultFont, FontStyle.Regular)
+                Next
             End If
             Exit Sub
         End If
@@ -142,8 +148,8 @@ Partial Public Class Form1
         DataGridView1.Columns(11).HeaderText = " "
         For Each sheets In list
 
-            ' The stop request exits here directly, so none of the steps after jump run: the
-            ' grid stays disabled and the fonts stay italic.
+            ' The stop request exits here directly, so none of the steps after jump run; the
+            ' stop button has already enabled the grid and Button8 and set the fonts back.
             If stopsearch = True Then
                 stopsearch = False
                 Form8.Hide()
@@ -663,7 +669,10 @@ Partial Public Class Form1
                 ReleaseComObject(objApp)
 
             Catch e7 As Exception
-
+                ' The error goes to msg.log, and the file's unfinished row is dropped so that the
+                ' next file takes its place.
+                errlst.Add("Row No:" & row.ToString & e7.ToString)
+                If DataGridView1.Rows.Count > row Then DataGridView1.Rows.RemoveAt(row)
             End Try
 
             ' Letting pending messages run between files keeps the form responsive. It also
@@ -699,10 +708,10 @@ jump:
 
         Form8 = Nothing
         Dim p8 As Process
-        ' This ends every process named EXCEL on the machine, not only the instances started
-        ' in this loop. That includes the instance still open when the loop left through jump.
+        ' This ends the EXCEL processes started since the scan began, the instance still open
+        ' when the loop left through jump among them; the user's own are left running.
         For Each p8 In System.Diagnostics.Process.GetProcessesByName("EXCEL")
-            p8.Kill()
+            If Not excelbefore.Contains(p8.Id) Then p8.Kill()
         Next
     End Sub
 End Class

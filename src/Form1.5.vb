@@ -13,6 +13,7 @@ Partial Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim excel_time As Long
+        Dim excelbefore As Integer() = Process.GetProcessesByName("EXCEL").Select(Function(p) p.Id).ToArray()
 
         If auto_path > "" Then
         Else
@@ -170,7 +171,7 @@ Partial Public Class Form1
         Dim procs() As Process = Process.GetProcessesByName("EXCEL")
         Dim procces As Process
         For Each procces In procs
-            procces.Kill()
+            If Not excelbefore.Contains(procces.Id) Then procces.Kill()
         Next
 
         If auto_path > "" Then

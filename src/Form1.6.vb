@@ -17,12 +17,13 @@ Partial Public Class Form1
     Private Sub auto_results()
         Dim dateandtime As DateTime = DateTime.Now
         Dim isnew As Boolean = False
-        ' Any failure in this export is swallowed by the outer Catch, so the export just stops,
-        ' and an Excel started here may stay running.
+        Dim excelbefore As Integer() = Process.GetProcessesByName("EXCEL").Select(Function(p) p.Id).ToArray()
+        Dim appXL As Object
+        ' A failure in this export stops it: its error is kept for msg.log and the Excel started
+        ' here is told to quit.
         Try
             Dim spithlocation As String = AppDomain.CurrentDomain.BaseDirectory
             Dim savethisas As String = auto_save
-            Dim appXL As Object
             appXL = CreateObject("Excel.Application") ' Start Excel and get Application object.
 
             appXL.Visible = False ' Make Excel not visible 
@@ -30,18 +31,21 @@ Partial Public Class Form1
             Dim objbk As Object
             Try
                 wrkbk = appXL.Workbooks.open(Filename:=savethisas)
-                ' Any failure here, whether opening the file or renaming the sheet, falls through
-                ' to a fresh workbook, which is then saved with SaveAs under the same path.
+                ' Only a file that does not open falls through to a fresh workbook, which is then
+                ' saved with SaveAs under the same path. A name already taken leaves the added
+                ' sheet under the name Excel gave it.
                 objbk = wrkbk.sheets.add ' Populates the last SHEET BEGIN ADDED.
                 ' The format uses dots because Excel sheet names cannot contain colons or slashes.
                 ' It yields 16 characters, within the 31-character limit.
-                objbk.name = dateandtime.ToString("dd.MM.yyyy hh.mm")
+                objbk.name = dateandtime.ToString("dd.MM.yyyy HH.mm")
                 isnew = False
             Catch ex As Exception
-                wrkbk = appXL.Workbooks.Add ' Add a new workbook
-                objbk = appXL.activesheet ' Populates the last SHEET BEGIN ADDED.
-                objbk.name = dateandtime.ToString("dd.MM.yyyy hh.mm")
-                isnew = True
+                If wrkbk Is Nothing Then
+                    wrkbk = appXL.Workbooks.Add ' Add a new workbook
+                    objbk = appXL.activesheet ' Populates the last SHEET BEGIN ADDED.
+                    objbk.name = dateandtime.ToString("dd.MM.yyyy HH.mm")
+                    isnew = True
+                End If
             End Try
 
             ' This assumes the grid has at least 16 columns; fewer throws and ends the export.
@@ -95,19 +99,20 @@ Partial Public Class Form1
             End If
 
             wrkbk.close()
-            wrkbk = Nothing
             ReleaseComObject(objbk)
             ReleaseComObject(wrkbk)
+            wrkbk = Nothing
             appXL.Quit()
-            appXL = Nothing
             ReleaseComObject(appXL)
-            ' This ends every process named EXCEL, not just the one started here.
+            appXL = Nothing
+            ' This ends the EXCEL processes started here, not the user's own.
             For Each excelprocess As Process In System.Diagnostics.Process.GetProcessesByName("EXCEL")
-                excelprocess.Kill()
+                If Not excelbefore.Contains(excelprocess.Id) Then excelprocess.Kill()
             Next
 
         Catch ex As Exception
-
+            errlst.Add(ex.ToString)
+            If appXL IsNot Nothing Then appXL.Quit()
         End Try
 
     End Sub
@@ -274,7 +279,8 @@ Partial Public Class Form1
         ' There is no Try here, so a missing file throws to the caller.
         objFile = File.OpenText(savethisas)
         Dim line As String = objFile.ReadToEnd
-        ' At least ten pipe-separated fields are required; fewer throws before the reader closes.
+        objFile.Close()
+        ' At least ten pipe-separated fields are required; fewer throws to the caller.
         Dim Words() As String = Split(line, "|")
         ' Every pass assigns the same values, so only Words(0) to Words(9) matter.
         For y As Integer = 0 To UBound(Words)
@@ -290,7 +296,6 @@ Partial Public Class Form1
             excri5 = Words(9)
             crisel = auto_criteria
         Next
-        objFile.Close()
     End Sub
 
 End Class

@@ -101,6 +101,7 @@ Partial Public Class Form1
 
 
         Dim FileName As String
+        Dim excelbefore As Integer() = Process.GetProcessesByName("EXCEL").Select(Function(p) p.Id).ToArray()
         SaveFileDialog1.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
         SaveFileDialog1.ShowDialog()
 
@@ -193,7 +194,7 @@ Partial Public Class Form1
             ReleaseComObject(eXL)
             Dim myProcess As Process
             For Each myProcess In Process.GetProcessesByName("EXCEL")
-                myProcess.Kill()
+                If Not excelbefore.Contains(myProcess.Id) Then myProcess.Kill()
             Next
         Catch ex As Exception
 
@@ -211,7 +212,7 @@ Partial Public Class Form1
         Dim startup_path As String
 
         OpenFileDialog1.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
-        OpenFileDialog1.ShowDialog()
+        If OpenFileDialog1.ShowDialog() = DialogResult.Cancel Then Exit Sub
         startup_path = AppDomain.CurrentDomain.BaseDirectory
         Dim fileName As String
         fileName = CStr(OpenFileDialog1.FileName)
@@ -284,6 +285,7 @@ Partial Public Class Form1
 
 
         Catch ex As Exception
+            MsgBox("Error opening")
         End Try
     End Sub
 
@@ -293,7 +295,8 @@ Partial Public Class Form1
 
         Dim textit As String
         Dim rw As Integer
-        ' A current row must exist, and this line sits outside the Try.
+        ' With no row selected there is no workbook to show.
+        If Me.DataGridView1.CurrentRow Is Nothing Then Exit Sub
         rw = Me.DataGridView1.CurrentRow.Index
 
 

@@ -28,6 +28,13 @@ Friend Module Books
         End Using
     End Sub
 
+    ''' <summary>Starts a process named EXCEL, as the user's own Excel is to the program.</summary>
+    Friend Function UserExcel() As Process
+        Dim program = Path.Combine(NewFolder(), "EXCEL")
+        System.IO.File.Copy("/bin/sleep", program)
+        Return Process.Start(program, "600")
+    End Function
+
     ''' <summary>Writes the workbook's file again with these parts (name, XML, name, XML ...) added.</summary>
     Friend Sub AddParts(file As String, ParamArray nameAndXml() As String)
         Dim original = System.IO.File.ReadAllBytes(file)

@@ -39,6 +39,8 @@ Public Class ExcelTests
         Dim folder = NewFolder()
         Make(folder & "/a.xlsx")
         WithForm1(Sub(form)
+                      ' With no row selected there is nothing to show.
+                      form.Button19.PerformClick()
                       ScanAndSelect(form, folder)
                       form.Button19.PerformClick()
                       File.Delete(folder & "/a.xlsx")

@@ -59,15 +59,20 @@ Public Class ScanTests
         Dim folder = NewFolder()
         Make(folder & "/locked.xlsx", password:="secret")
         File.WriteAllText(folder & "/bad.xlsx", "not a workbook")
+        Make(folder & "/gone.xlsx")
         WithForm1(Sub(form)
+                      ' A file that goes while the scan runs is logged and leaves no row behind.
+                      AddHandler form.DataGridView1.RowsAdded, Sub() File.Delete(folder & "/gone.xlsx")
                       form.TextBox1.Text = folder
                       form.Button8.PerformClick()
+                      Assert.Equal(2, form.DataGridView1.Rows.Count)
                       Assert.Equal(True, Cell(form, "locked.xlsx", "column5"))
                       Assert.Null(Cell(form, "locked.xlsx", "column14"))
                       Assert.Equal(False, Cell(form, "bad.xlsx", "column5"))
                       Assert.Equal("Y", Cell(form, "bad.xlsx", "column14"))
                       Assert.Equal("", Cell(form, "bad.xlsx", "column9"))
                   End Sub)
+        Assert.Contains("gone.xlsx", File.ReadAllText(ProgramFolder & "msg.log"))
     End Sub
 
     <Fact>
@@ -124,18 +129,28 @@ Public Class ScanTests
     Public Sub CommandLineAddsResultsSheetToSaveWorkbook()
         Dim folder = NewFolder()
         Make(folder & "/scan/a.xlsx")
-        Make(folder & "/existing.xlsx")
+        ' Its sheets are named as this minute's and the next minute's results, so the new sheet's name is taken.
+        Make(folder & "/existing.xlsx", sheets:={New Object(,) {{"x"}}, New Object(,) {{"x"}}})
+        Using package As New ExcelPackage(New FileInfo(folder & "/existing.xlsx"))
+            package.Workbook.Worksheets(1).Name = Date.Now.ToString("dd.MM.yyyy HH.mm")
+            package.Workbook.Worksheets(2).Name = Date.Now.AddMinutes(1).ToString("dd.MM.yyyy HH.mm")
+            package.Save()
+        End Using
+        Dim excel = UserExcel()
         Try
             auto_path = folder & "/scan"
-            For Each save In {folder & "/new.xlsx", folder & "/existing.xlsx"}
+            For Each save In {folder & "/new.xlsx", folder & "/existing.xlsx", folder & "/new.xlsx/no.xlsx"}
                 auto_save = save
                 WithForm1(Sub(form) Assert.True(form.IsDisposed))
             Next
+            Assert.False(excel.HasExited)
         Finally
             auto_path = Nothing
             auto_save = Nothing
+            excel.Kill()
         End Try
         Assert.Empty(Messages)
+        Assert.Contains("new.xlsx/no.xlsx", File.ReadAllText(ProgramFolder & "msg.log"))
         Using package As New ExcelPackage(New FileInfo(folder & "/new.xlsx"))
             Dim sheet = package.Workbook.Worksheets.Single()
             Assert.Matches("^\d\d\.\d\d\.\d{4} \d\d\.\d\d$", sheet.Name)
@@ -143,8 +158,8 @@ Public Class ScanTests
             Assert.Equal(folder & "/scan/a.xlsx", sheet.Cells("A2").Text)
         End Using
         Using package As New ExcelPackage(New FileInfo(folder & "/existing.xlsx"))
-            Assert.Equal(2, package.Workbook.Worksheets.Count)
-            Assert.Equal(folder & "/scan/a.xlsx", package.Workbook.Worksheets(2).Cells("A2").Text)
+            Assert.Equal(3, package.Workbook.Worksheets.Count)
+            Assert.Equal(folder & "/scan/a.xlsx", package.Workbook.Worksheets(3).Cells("A2").Text)
         End Using
     End Sub
 End Class

@@ -91,6 +91,7 @@ Public Class SheetTests
         Dim list = folder & "/list.xlsx"
         Dim scanned As String()() = Nothing
         Answer = "Save"
+        Dim excel = UserExcel()
         WithForm1(Sub(form)
                       form.CheckBox1.Checked = True
                       form.TextBox3.Text = "pin"
@@ -100,6 +101,8 @@ Public Class SheetTests
                       form.SaveFileDialog1.FileName = list
                       form.Button15.PerformClick()
                   End Sub)
+        Assert.False(excel.HasExited)
+        excel.Kill()
         Assert.True(File.Exists(list))
         Answer = "Open"
         WithForm1(Sub(form)
@@ -108,7 +111,15 @@ Public Class SheetTests
                       Assert.Equal(scanned, Rows(form))
                       Assert.Equal("Search for *** pin *** ", form.DataGridView1.Columns(11).HeaderText)
                       Assert.Equal(True, form.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(r) r.Cells("column13").Value = "b.xlsm").Cells("column3").Value)
+                      ' Cancel keeps the list; a file that is no list says so.
+                      form.OpenFileDialog1.FileName = folder & "/a.xlsx"
+                      Answer = "Cancel"
+                      form.Button18.PerformClick()
+                      Assert.Equal(scanned, Rows(form))
+                      Answer = "Open"
+                      form.Button18.PerformClick()
                   End Sub)
+        Assert.Equal("Error opening", Messages.Last())
     End Sub
 
     ''' <summary>The grid's cells 0 to 14 as text, False check boxes as blank.</summary>
