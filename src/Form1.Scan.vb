@@ -31,26 +31,24 @@ Partial Public Class Form1
         Dim fileEntries As IO.FileInfo()
         Dim num As Object
         Dim i As Integer
-        Dim alreadytagged As Boolean
-        Dim num_of_tabs As Object
+        Dim passwordprotected As Boolean
+        Dim objActiveSheet As Object
         Dim objApp As Object
         Dim objWorkBook As Object
         Dim list As System.Collections.ArrayList
-        Dim m_linkcount As Integer
-        Dim workbookdetails2 As Integer
-        Dim readtabsAL As System.Collections.ArrayList
-        Dim sheets As IO.FileInfo
+        Dim formulacount As Integer
+        Dim sheetnames As System.Collections.ArrayList
+        Dim workbookfile As IO.FileInfo
         Dim m As Exception
         Dim link_sources As System.Array
         Dim row As Integer
-        Dim count2, link_index, link_count As Integer
+        Dim filesscanned, link_index, link_count As Integer
         Dim objSheet2 As Excel.Worksheet
-        Dim forvba As Integer
         Dim conn As System.Data.OleDb.OleDbConnection
         Dim exception3 As Exception
         Dim exception4 As Exception
         Dim exception1 As Exception
-        Dim tmp As String
+        Dim searchresult As String
         Dim m_criteria1 As Boolean
         Dim m_criteria2 As Boolean
         Dim m_criteria3 As Boolean
@@ -64,8 +62,6 @@ Partial Public Class Form1
         Dim m_string As String
         Dim exception5 As Exception
         Dim count_number3, count_number4 As Long
-        Dim l4 As Double
-        Dim col As String
         ' The EXCEL processes already running are the user's own: the end of the scan leaves them.
         Dim excelbefore As Integer() = Process.GetProcessesByName("EXCEL").Select(Function(p) p.Id).ToArray()
 
@@ -74,7 +70,6 @@ Partial Public Class Form1
         For i = 0 To 15
             DataGridView1.Columns.Item(i).DefaultCellStyle.Font = New Font(DefaultFont, FontStyle.Italic)
         Next
-        Dim tmp2 As String = ""
         Dim myFileInfo As DirectoryInfo
         myFileInfo = New DirectoryInfo(TextBox1.Text)
         Try
@@ -87,7 +82,7 @@ Partial Public Class Form1
         End Try
 
         list = New System.Collections.ArrayList
-        readtabsAL = New System.Collections.ArrayList
+        sheetnames = New System.Collections.ArrayList
         keep = False
         Form5.StartPosition = FormStartPosition.CenterScreen
         Form5.Show()
@@ -104,7 +99,7 @@ Partial Public Class Form1
         Form5 = Nothing
         ' num starts as Nothing. Late-bound Nothing + 1 gives 1, so three files give 3. An
         ' empty list leaves num as Nothing, which compares equal to 0 below.
-        For Each sheets In list
+        For Each workbookfile In list
             num = num + 1
         Next
 
@@ -146,7 +141,7 @@ Partial Public Class Form1
         ' A single space here is read back as a header by the search and criteria steps, which
         ' replace it.
         DataGridView1.Columns(11).HeaderText = " "
-        For Each sheets In list
+        For Each workbookfile In list
 
             ' The stop request exits here directly, so none of the steps after jump run; the
             ' stop button has already enabled the grid and Button8 and set the fonts back.
@@ -158,26 +153,19 @@ Partial Public Class Form1
                 Exit Sub
             End If
             Try
-                ' This is the size in kilobytes, rounded to even: 1536 bytes gives 2 and 2560
-                ' bytes gives 2. Column8 holds the size in bytes instead.
-                l4 = Math.Round((sheets.Length / 1024))
-                tmp2 = l4.ToString
-
                 DataGridView1.Rows.Add()
 
-                count2 = count2 + 1
-                DataGridView1.Rows(row).Cells("column1").Value = sheets.FullName
+                filesscanned = filesscanned + 1
+                DataGridView1.Rows(row).Cells("column1").Value = workbookfile.FullName
 
-                DataGridView1.Rows(row).Cells("column13").Value = sheets.Name
+                DataGridView1.Rows(row).Cells("column13").Value = workbookfile.Name
 
-                DataGridView1.Rows(row).Cells("column8").Value = FileLen(sheets.FullName)
+                DataGridView1.Rows(row).Cells("column8").Value = FileLen(workbookfile.FullName)
                 DataGridView1.Rows(row).Cells("column12").Value = " "
                 DataGridView1.Rows(row).HeaderCell.Value = (row + 1).ToString
 
-                workbookdetails2 = 0
-                m_linkcount = 0
-                alreadytagged = False
-                forvba = 0
+                formulacount = 0
+                passwordprotected = False
                 ' A separate Excel instance is created for every file and quit at the end of
                 ' that file's pass.
                 objApp = CreateObject("Excel.Application")
@@ -194,10 +182,10 @@ Partial Public Class Form1
                     ' instead of showing a password prompt. For a workbook without a password
                     ' the argument is ignored. ReadOnly keeps the scan from locking or
                     ' changing the file.
-                    objWorkBook = objApp.Workbooks.Open(sheets.FullName, ReadOnly:=True, Password:="rubbish")
+                    objWorkBook = objApp.Workbooks.Open(workbookfile.FullName, ReadOnly:=True, Password:="rubbish")
 
                     For Each objSheet2 In objWorkBook.worksheets
-                        readtabsAL.Add(objSheet2.Name)
+                        sheetnames.Add(objSheet2.Name)
                     Next objSheet2
 
                     link_sources = objWorkBook.LinkSources
@@ -220,22 +208,22 @@ Partial Public Class Form1
                         DataGridView1.Rows(row).Cells("column15").Value = ""
                     End If
 
-                    num_of_tabs = objApp.ActiveSheet
+                    objActiveSheet = objApp.ActiveSheet
 
                     ' With CheckBox2 checked, dates, author, macros, sheet counts,
                     ' connections, search and criteria are all skipped. The row gets only
                     ' path, name and size.
                     If CheckBox2.Checked = False Then
                         Try
-                            Dim wtf As String
-                            Dim ax21 As Date
+                            Dim propertyvalue As String
+                            Dim lastsaved As Date
 
                             Try
-                                wtf = objWorkBook.BuiltinDocumentProperties.Item("Creation date").Value.ToString()
-                                DataGridView1.Rows(row).Cells("column2").Value = wtf
+                                propertyvalue = objWorkBook.BuiltinDocumentProperties.Item("Creation date").Value.ToString()
+                                DataGridView1.Rows(row).Cells("column2").Value = propertyvalue
                                 Try
-                                    wtf = objWorkBook.BuiltinDocumentProperties.Item("Last save time").Value.ToString()
-                                    DataGridView1.Rows(row).Cells("column6").Value = wtf
+                                    propertyvalue = objWorkBook.BuiltinDocumentProperties.Item("Last save time").Value.ToString()
+                                    DataGridView1.Rows(row).Cells("column6").Value = propertyvalue
                                 Catch ex21 As Exception
                                     ' If there is no last save time, the creation date is used
                                     ' so that the age below can still be computed.
@@ -247,18 +235,14 @@ Partial Public Class Form1
                                 ' The age is whole days since the last save, truncated. Saved
                                 ' 10 days and 20 hours ago gives 10. If the cell value does
                                 ' not convert to a date, column11 is left empty.
-                                ax21 = DataGridView1.Rows(row).Cells("column6").Value
-                                Dim xs As DateTime = Now
-                                Dim fgh As TimeSpan = xs.Subtract(ax21)
-                                Dim fgh2 As Integer = fgh.Days
-                                DataGridView1.Rows(row).Cells("column11").Value = fgh2
+                                lastsaved = DataGridView1.Rows(row).Cells("column6").Value
+                                DataGridView1.Rows(row).Cells("column11").Value = Now.Subtract(lastsaved).Days
                             Catch m20 As Exception
                             End Try
 
                             DataGridView1.Rows(row).Cells("column7").Value = objWorkBook.BuiltinDocumentProperties.Item("Last Author").Value
                             DataGridView1.Rows(row).Cells("column3").Value = objWorkBook.HasVBProject
                             DataGridView1.Rows(row).Cells("column4").Value = objWorkBook.Sheets.Count
-                            forvba = objWorkBook.sheets.count
 
 
                             If DataGridView1.Rows(row).Cells("column4").Value = "0" Then
@@ -270,14 +254,14 @@ Partial Public Class Form1
                             If DataGridView1.Rows(row).Cells("column10").Value = "0" Then
                                 DataGridView1.Rows(row).Cells("column10").Value = " "
                             End If
-                            num_of_tabs = objWorkBook.ActiveSheet
-                            For Each link As String In readtabsAL
+                            objActiveSheet = objWorkBook.ActiveSheet
+                            For Each sheetname As String In sheetnames
                                 Try
 
                                     ' SpecialCells throws when no cell matches, which leaves
-                                    ' m_linkcount at the 0 set for this file. The call reads
+                                    ' formulacount at the 0 set for this file. The call reads
                                     ' the active sheet on every pass of this loop.
-                                    m_linkcount = (num_of_tabs.cells.SpecialCells(-4123).Count.ToString)
+                                    formulacount = objActiveSheet.cells.SpecialCells(-4123).Count
 
                                 Catch exception1
                                 End Try
@@ -287,15 +271,15 @@ Partial Public Class Form1
                                 Dim thisOneOK As Integer = 0
                                 If (CheckBox1.Checked = True) Then
                                     DataGridView1.Columns(11).HeaderText = "Search for *** " + TextBox3.Text + " *** "
-                                    For Each link As String In readtabsAL
+                                    For Each sheetname As String In sheetnames
                                         Try
                                             ' With HDR=Yes, the first row of each sheet becomes
                                             ' the column names. That is why headers are searched
                                             ' separately from the data rows below.
-                                            conn = New System.Data.OleDb.OleDbConnection(("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + (sheets.FullName + ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2""")))
+                                            conn = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + workbookfile.FullName + ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2""")
                                             ' Each sheet is read as the table "[name$]", using
                                             ' the names collected from the workbook above.
-                                            Dim da2 As OleDbDataAdapter = New OleDbDataAdapter(("select * from [" + (link + "$]")), conn)
+                                            Dim da2 As OleDbDataAdapter = New OleDbDataAdapter("select * from [" + sheetname + "$]", conn)
                                             da2.TableMappings.Add("Table", "TestTable")
                                             Dim dataSet As DataSet = New DataSet
                                             da2.Fill(dataSet)
@@ -346,9 +330,9 @@ Partial Public Class Form1
                                         End Try
                                     Next
                                     If thisOneOK = 1 Then
-                                        tmp = "Y"
+                                        searchresult = "Y"
                                     Else
-                                        tmp = "N"
+                                        searchresult = "N"
 
                                     End If
 
@@ -357,7 +341,7 @@ Partial Public Class Form1
                                     thisOneOK = 0
 
 
-                                    DataGridView1.Rows(row).Cells("column12").Value = tmp
+                                    DataGridView1.Rows(row).Cells("column12").Value = searchresult
                                     If DataGridView1.Rows(row).Cells("column12").Value = "" Then
                                         DataGridView1.Rows(row).Cells("column12").Value = " "
                                     End If
@@ -379,11 +363,11 @@ Partial Public Class Form1
                                     m_excriteria3 = False
                                     m_excriteria4 = False
                                     m_excriteria5 = False
-                                    For Each link As String In readtabsAL
+                                    For Each sheetname As String In sheetnames
                                         Try
                                             keep = False
-                                            conn = New System.Data.OleDb.OleDbConnection(("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + (sheets.FullName + ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2""")))
-                                            Dim da32 As OleDbDataAdapter = New OleDbDataAdapter(("select * from [" + (link + "$]")), conn)
+                                            conn = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + workbookfile.FullName + ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2""")
+                                            Dim da32 As OleDbDataAdapter = New OleDbDataAdapter("select * from [" + sheetname + "$]", conn)
                                             da32.TableMappings.Add("Table", "TestTable")
                                             Dim ds3 As DataSet = New DataSet
                                             da32.Fill(ds3)
@@ -581,7 +565,7 @@ Partial Public Class Form1
                     ' this check depends on the exact wording Excel reports. Any other open
                     ' failure marks column14 with "Y" instead.
                     If m2.ToString.Contains("password you supplied is not correct") Then
-                        alreadytagged = True
+                        passwordprotected = True
 
 
                     Else
@@ -592,12 +576,12 @@ Partial Public Class Form1
                 End Try
 
                 ' Column9 holds the count from the SpecialCells call, blanked when it is zero.
-                DataGridView1.Rows(row).Cells("column9").Value = m_linkcount.ToString
+                DataGridView1.Rows(row).Cells("column9").Value = formulacount.ToString
                 If DataGridView1.Rows(row).Cells("column9").Value = "0" Then
                     DataGridView1.Rows(row).Cells("column9").Value = ""
                 End If
 
-                DataGridView1.Rows(row).Cells("column5").Value = alreadytagged
+                DataGridView1.Rows(row).Cells("column5").Value = passwordprotected
 
                 ' In criteria mode the row counter also advances for files that are not kept,
                 ' so they stay listed with "N". The trial limit is checked only for kept rows
@@ -605,7 +589,7 @@ Partial Public Class Form1
                 If CheckBox3.Checked = True Or Not Module1.auto_criteria = "" Then
                     DataGridView1.Columns(11).HeaderText = "Advanced Criteria"
                     If keep = True Then
-                        ProgressBar1.Value = count2
+                        ProgressBar1.Value = filesscanned
                         ProgressBar1.Refresh()
                         DataGridView1.Rows(row).Cells("column12").Value = "Y"
                         row = row + 1
@@ -624,14 +608,13 @@ Partial Public Class Form1
 
                     Else
 
-                        col = row
                         row = row + 1
                         ' Scrolling to the last row keeps the newest result in view while the
                         ' scan runs.
                         DataGridView1.FirstDisplayedScrollingRowIndex = DataGridView1.RowCount - 1
 
                         DataGridView1.Refresh()
-                        ProgressBar1.Value = count2
+                        ProgressBar1.Value = filesscanned
                         ProgressBar1.Refresh()
                     End If
                 Else
@@ -644,7 +627,7 @@ Partial Public Class Form1
                         GoTo jump
                     End If
 
-                    ProgressBar1.Value = count2
+                    ProgressBar1.Value = filesscanned
                     ProgressBar1.Refresh()
                     DataGridView1.FirstDisplayedScrollingRowIndex = DataGridView1.RowCount - 1
 
@@ -659,7 +642,7 @@ Partial Public Class Form1
                 System.GC.WaitForPendingFinalizers()
                 System.GC.Collect()
                 System.GC.WaitForPendingFinalizers()
-                ReleaseComObject(num_of_tabs)
+                ReleaseComObject(objActiveSheet)
                 ReleaseComObject(objWorkBook)
 
 
