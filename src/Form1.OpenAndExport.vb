@@ -15,32 +15,22 @@ Partial Public Class Form1
         Dim xlApp = GetObject(, "Excel.Application")
         If Err.Number = 0 Then
             Dim currentrow = DataGridView1.CurrentRow.Index
-            Dim excel11 = GetObject(, "Excel.Application")
-            Dim excel12 = excel11
-            Dim excel13 = excel12
-            excel13.Visible = True
+            Dim excelapp = GetObject(, "Excel.Application")
+            excelapp.Visible = True
             ' Column 0 of the current grid row must hold a workbook path; it opens read-only.
-            Dim excel1 = excel13.Workbooks.Open(DataGridView1.Item(0, currentrow).Value, [ReadOnly]:=True)
-            Dim excel As Object = excel1
-            ' Use the object.
-            Dim sheet = excel13.activesheet
+            excelapp.Workbooks.Open(DataGridView1.Item(0, currentrow).Value, [ReadOnly]:=True)
 
-            excel13.appactivate.caption
-            excel13.showme
+            excelapp.appactivate.caption
+            excelapp.showme
         Else
             ' Reached when no Excel instance is running, so a new one is created.
             Dim currentrow2 = DataGridView1.CurrentRow.Index
-            Dim excel21 = CreateObject("Excel.Application")
-            Dim excel22 = excel21
-            Dim rmsWb20 = excel22
-            rmsWb20.Visible = True
-            Dim excel2 = rmsWb20.Workbooks.Open(DataGridView1.Item(0, currentrow2).Value, [ReadOnly]:=True)
-            Dim excel As Object = excel2
-            ' Use the object.
-            Dim sheet0 = rmsWb20.activesheet
+            Dim excelapp = CreateObject("Excel.Application")
+            excelapp.Visible = True
+            excelapp.Workbooks.Open(DataGridView1.Item(0, currentrow2).Value, [ReadOnly]:=True)
 
-            rmsWb20.appactivate.caption
-            rmsWb20.showme
+            excelapp.appactivate.caption
+            excelapp.showme
         End If
         ' Clears the error state left by a failed GetObject.
         Err.Clear()
@@ -48,12 +38,12 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Button11_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button11.Click
-        Dim excel1 = CreateObject("Excel.Application")
-        With excel1
+        Dim excelapp = CreateObject("Excel.Application")
+        With excelapp
             ' Excel stays hidden while cells are filled and is shown at the end.
             .Visible = False
-            Dim excel2 = .Workbooks.Add
-            Dim sheet1 = excel1.activesheet
+            Dim workbook = .Workbooks.Add
+            Dim sheet1 = excelapp.activesheet
 
             ' Headers come from only the first 15 grid columns, so the grid needs at least 15.
             sheet1.Cells(1, 1).value = DataGridView1.Columns(0).HeaderText
@@ -82,17 +72,17 @@ Partial Public Class Form1
                 sheet1.columns(i).autofit()
             Next i
             ' Last data row: 10 grid rows fill sheet rows 2 to 11.
-            Dim numeros = DataGridView1.Rows.Count + 1
-            Dim invoicenumber2 As String
-            For i = 2 To numeros
-                invoicenumber2 = sheet1.cells(i, 1).value
+            Dim lastrow = DataGridView1.Rows.Count + 1
+            Dim linkaddress As String
+            For i = 2 To lastrow
+                linkaddress = sheet1.cells(i, 1).value
                 ' Each column A value is both the link text and its address.
-                sheet1.Hyperlinks.Add(sheet1.cells(i, 1), invoicenumber2)
+                sheet1.Hyperlinks.Add(sheet1.cells(i, 1), linkaddress)
             Next i
             Dim thefolder = AppDomain.CurrentDomain.BaseDirectory
             ' wm.jpg is expected in the application folder.
             sheet1.SetBackgroundPicture(Filename:=thefolder & "\wm.jpg")
-            excel1.Visible = True
+            excelapp.Visible = True
         End With
     End Sub
 
