@@ -184,10 +184,10 @@ Partial Public Class Form1
             Dim exists As Boolean
             exists = False
             Try
-                Dim bob As Long
-                bob = -1
-                bob = FileLen(lastfile)
-                If bob > -1 Then
+                Dim listlength As Long
+                listlength = -1
+                listlength = FileLen(lastfile)
+                If listlength > -1 Then
                     exists = True
                 Else
                     exists = False
@@ -197,8 +197,8 @@ Partial Public Class Form1
             End Try
 
             Dim msresult As Integer
-            If exists = True Then msresult = MsgBox("Load last results?", MsgBoxStyle.YesNo, "xls42") Else msresult = 7
-            If msresult = 6 Then
+            If exists = True Then msresult = MsgBox("Load last results?", MsgBoxStyle.YesNo, "xls42") Else msresult = MsgBoxResult.No
+            If msresult = MsgBoxResult.Yes Then
                 Form9.StartPosition = FormStartPosition.CenterScreen
                 Form9.Show()
                 Form9.Refresh()
