@@ -22,7 +22,6 @@ Partial Public Class Form1
         ' A failure in this export stops it: its error is kept for msg.log and the Excel started
         ' here is told to quit.
         Try
-            Dim spithlocation As String = AppDomain.CurrentDomain.BaseDirectory
             Dim savethisas As String = auto_save
             appXL = CreateObject("Excel.Application") ' Start Excel and get Application object.
 
@@ -214,8 +213,8 @@ Partial Public Class Form1
 
     '====================================================================================================
     Private Sub loadlastresults()
-        Dim spithlocation As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim savethisas As String = spithlocation & "last.list"
+        Dim programfolder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim savethisas As String = programfolder & "last.list"
         Try
             Dim dat As DataSet
 
@@ -239,7 +238,6 @@ Partial Public Class Form1
                 Else 'read from contents of ..row = total = contents of spreadsheet row name not database.
                     Me.DataGridView1.Rows.Add()
                     For countcol = 0 To 14 'Cell length of cells used.
-                        Dim fromcol As Integer = (countcol + 1)
                         Try
                             ' Columns 4 and 6 get only True, and only when the stored text is
                             ' exactly "True". Otherwise they stay unset.
@@ -273,8 +271,8 @@ Partial Public Class Form1
 
     Private Sub loadcriteria()
         'excri1 searches etc
-        Dim spithlocation As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim savethisas As String = spithlocation & auto_criteria & ".cri"
+        Dim programfolder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim savethisas As String = programfolder & auto_criteria & ".cri"
         Dim objFile As StreamReader
         ' There is no Try here, so a missing file throws to the caller.
         objFile = File.OpenText(savethisas)

@@ -68,20 +68,20 @@ Partial Public Class Form1
 
         fil = startup_path & "msg.log"
 
-        Dim rtb As System.IO.StreamWriter = System.IO.File.CreateText(fil)
+        Dim logwriter As System.IO.StreamWriter = System.IO.File.CreateText(fil)
         msg = timenow.ToString
         ' Write adds no line breaks, so the timestamp, the path and each errlst entry run together
         ' unless they carry their own.
-        rtb.Write(msg)
+        logwriter.Write(msg)
         msg = fil
-        rtb.Write(msg)
+        logwriter.Write(msg)
 
 
         For Each msg In errlst
-            rtb.Write(msg)
+            logwriter.Write(msg)
 
         Next
-        rtb.Close()
+        logwriter.Close()
 
 
     End Sub
@@ -95,7 +95,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Button15_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button15.Click
-        Dim startup_path As String
         Dim k As Integer
 
 
@@ -167,9 +166,8 @@ Partial Public Class Form1
             k = k + 2
 
             ' The import reads this last row back as the header text of column 11.
-            eWS.Cells(k, 1).value = Me.DataGridView1.Columns(11).HeaderText.ToString
+            eWS.Cells(k, 1).value = Me.DataGridView1.Columns(11).HeaderText
 
-            startup_path = AppDomain.CurrentDomain.BaseDirectory
             FileName = SaveFileDialog1.FileName
             Try
                 ' Deleting first keeps SaveAs from meeting an existing file. A failed delete, such
@@ -209,13 +207,11 @@ Partial Public Class Form1
 
 
     Private Sub Button18_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button18.Click
-        Dim startup_path As String
 
         OpenFileDialog1.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
         If OpenFileDialog1.ShowDialog() = DialogResult.Cancel Then Exit Sub
-        startup_path = AppDomain.CurrentDomain.BaseDirectory
         Dim fileName As String
-        fileName = CStr(OpenFileDialog1.FileName)
+        fileName = OpenFileDialog1.FileName
         Me.DataGridView1.Rows.Clear()
         TextBox1.Text = ""
 
@@ -251,7 +247,6 @@ Partial Public Class Form1
                 Else
                     Me.DataGridView1.Rows.Add()
                     For it = 0 To 15 Step 1
-                        Dim items As Integer = it + 1
                         Try
                             ' Columns 4 and 6 are set to True only when the stored text is "True".
                             ' Any other value leaves the cell at its default.
@@ -312,18 +307,18 @@ Partial Public Class Form1
             objBook = objApp.Workbooks.Open(Me.DataGridView1(0, rw).Value, ReadOnly:=True)
             Dim objSheet As Object
             objSheet = objApp.activesheet
-            For Each sheet In objBook.BuiltInDocumentProperties
+            For Each docproperty In objBook.BuiltInDocumentProperties
                 Dim proptext As String = " "
                 Try
 
 
                     ' A property whose value cannot be read is listed with a single space.
-                    proptext = sheet.value.ToString
+                    proptext = docproperty.value.ToString
 
                 Catch ex As Exception
 
                 End Try
-                textit = textit & sheet.Name & " : " & proptext & vbCrLf
+                textit = textit & docproperty.Name & " : " & proptext & vbCrLf
             Next
             MsgBox(textit)
 

@@ -53,7 +53,7 @@ Partial Public Class Form1
             ' data row: with 3 rows, data fills rows 2–4 and the caption goes in row 5. With no
             ' rows it goes in row 2.
             r += 2
-            sht.Cells(r, 1).value = DataGridView1.Columns.Item(11).HeaderText.ToString
+            sht.Cells(r, 1).value = DataGridView1.Columns.Item(11).HeaderText
 
             appPath = System.AppDomain.CurrentDomain.BaseDirectory
             xlsName = appPath + "last.list"
